@@ -276,6 +276,11 @@ Public Class SolmeRelModemManager
 
     End Class
 
+    Shared Sub New()
+        ' .NET da la página de códigos 850 (SendSms) sólo con este proveedor registrado.
+        Encoding.RegisterProvider(CodePagesEncodingProvider.Instance)
+    End Sub
+
     Public Sub New(port As SerialPort)
         Me.Port = port
         AddHandler Port.DataReceived, AddressOf dataReceived
