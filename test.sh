@@ -1,5 +1,6 @@
 #!/usr/bin/env bash
-# Construye src/, stubs/ y tests/ y pasa todas las pruebas.
+# Instala lo que falta, construye src/, stubs/ y tests/ y pasa todas las pruebas.
 set -euo pipefail
 cd "$(dirname "$0")"
-dotnet test tests
+source stubs/serial-line.sh
+LD_PRELOAD="$PRELOAD" dotnet test tests

@@ -229,6 +229,7 @@ Public Class SolmeRelControlManager
             ' The connection is created closed. It is opened and closed around each notification.
             conBd = New SqlCeConnection(conStr)
             sms.BeginCheck(portName, baudRate)
+            Return True
         Catch ex As Exception
             sms.EndCheck()
             ' Clearing conBd makes IsChecking report False after a failed start.
