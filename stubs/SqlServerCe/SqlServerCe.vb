@@ -136,7 +136,7 @@ Public Class SqlCeCommand
 
     Public Function ExecuteScalar() As Object
         Dim value = SqlCeException.Run(Function() command.ExecuteScalar())
-        If text.Contains(IDENTITY) AndAlso value IsNot Nothing Then Return Convert.ToDecimal(value)
+        If text.Contains(IDENTITY) Then Return Convert.ToDecimal(value)
         Return value
     End Function
 
