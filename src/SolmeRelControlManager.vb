@@ -234,6 +234,7 @@ Public Class SolmeRelControlManager
             sms.EndCheck()
             ' Clearing conBd makes IsChecking report False after a failed start.
             If conBd IsNot Nothing Then conBd.Close() : conBd.Dispose() : conBd = Nothing
+            RaiseEvent Debug(Me, True, "Error iniciando la comprobación: " & ex.Message)
         End Try
         Return False
     End Function
@@ -370,6 +371,7 @@ Public Class SolmeRelControlManager
                     com.Parameters.Add("@Id", register.ReferenceId)
                     If com.ExecuteNonQuery <> 1 Then Throw New ApplicationException("Error marcando registro (ReferenceId)")
                     'Leer información para el evento
+                    com.Dispose()
                     com = New SqlCeCommand("SELECT Id, Type, Number, Text, Inserted, TimeStamp, ReferenceId, SendStatus FROM Sms WHERE ID=@Id", conBd, trans)
                     com.Parameters.Add("@Id", register.ReferenceId)
                     Dim res As SqlCeDataReader = com.ExecuteReader()
@@ -385,6 +387,7 @@ Public Class SolmeRelControlManager
                     previousRegister.ReferenceId = res.GetInt32(6)
                     previousRegister.SendStatus = CType(res.GetByte(7), RegisterSms.SmsSendStatus)
                     res.Close()
+                    com.Dispose()
                 End If
                 delete = True
             Catch ex As SqlCeException

@@ -755,6 +755,12 @@ Public Class SolmeRelModemManager
 
             Loop While Now.Subtract(tIni).Duration.TotalMilliseconds <= res.FirstResponseTimeout
 
+            ' Sin prompt no se escribe el texto
+            If res.Response.Count = 0 Then
+                raiseLog(CommunicationLogTypes.Debug, "Sin prompt del módem enviando SMS")
+                res.ErrType = BasicModemResponse.ErrorTypes.NotResponding
+                Return res
+            End If
 
             If confirmationRequest Then
                 cmd = "*N#" & text & EndMsgChar

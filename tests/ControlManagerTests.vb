@@ -140,6 +140,7 @@ Public Class ControlManagerTests
 
         Assert.False(manager.BeginCheck(modem.ConnectionString, New List(Of Confirmation), modem.PortName & "-no"))
         Assert.False(manager.IsChecking)
+        Assert.Contains(debugs, Function(d) d.StartsWith("Error iniciando la comprobación"))
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

@@ -67,6 +67,20 @@ Public Class ModemManagerTests
         Assert.Equal(New Date(2026, 12, 14, 10, 16, 0), sms.TimeStamp)
     End Sub
 
+    <Fact>
+    Public Sub SendSmsWritesNoTextWithoutThePrompt()
+        modem.StartSilent()
+        manager.Port.PortName = modem.PortName
+        manager.Port.Open()
+
+        Dim res = manager.SendSms("+34612345678", "Hola", False)
+
+        Assert.Equal(SolmeRelModemManager.BasicModemResponse.ErrorTypes.NotResponding, res.ErrType)
+        Dim line = IO.File.ReadAllText(modem.Line)
+        Assert.Contains("AT+CMGS=""+34612345678""", line)
+        Assert.DoesNotContain("Hola", line)
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         manager.EndCheck()
         modem.Dispose()

@@ -21,6 +21,7 @@ Public Class StandInModem
     Public ReadOnly Folder As String = Directory.CreateTempSubdirectory("solmerel").FullName
     Public ReadOnly PortName As String = Path.Combine(Folder, "modem")
     Public ReadOnly ConnectionString As String = "Data Source=" & Path.Combine(Folder, "sms.sdf")
+    Public ReadOnly Line As String = Path.Combine(Folder, "line")
     Private ReadOnly inbox As String = Directory.CreateDirectory(Path.Combine(Folder, "in")).FullName
     Private socat As Process
     Private files As Integer = 0
@@ -37,6 +38,14 @@ Public Class StandInModem
     Public Sub Start()
         Dim standIn = Path.Combine(AppContext.BaseDirectory, "ModemStandIn.dll")
         socat = Process.Start("socat", {"pty,raw,echo=0,link=" & PortName, String.Format("EXEC:dotnet {0} {1}", standIn, inbox)})
+        WaitFor(Function() File.Exists(PortName))
+    End Sub
+
+    ''' <summary>
+    ''' Un módem mudo: lo que se escribe en el puerto queda en el fichero Line
+    ''' </summary>
+    Public Sub StartSilent()
+        socat = Process.Start("socat", {"-u", "pty,raw,echo=0,link=" & PortName, "CREATE:" & Line})
         WaitFor(Function() File.Exists(PortName))
     End Sub
 
