@@ -147,7 +147,7 @@ Public Class SolmeRelModemManager
                         smsAct = New ModemSms()
 
                         ''Nuevo sms
-                        Dim l As String() = resp.Split(CChar(","))
+                        Dim l As String() = resp.Split(","c)
                         ' With AT+CSDH=1 the header has 8 fields, ending with the body length;
                         ' without it there are 6. Any other count is rejected.
                         If l.Length <> 8 AndAlso l.Length <> 6 Then
@@ -304,7 +304,7 @@ Public Class SolmeRelModemManager
                               Optional lockTimeout As Int32 = 3000) As BasicModemResponse
 
         Dim res As BasicModemResponse = Nothing
-        Dim timedOut = False
+        Dim wakeCheck = False
 
         ' puertoBloqueado always throws, so when the lock is not obtained the Finally block and
         ' its Monitor.Exit never run.
@@ -316,7 +316,7 @@ Public Class SolmeRelModemManager
 
                 ' Bytes left after the reply are unsolicited data; signalling lets doCheck handle
                 ' them after the lock is released.
-                timedOut = (Port.BytesToRead > 0)
+                wakeCheck = (Port.BytesToRead > 0)
             Else
                 res = New BasicModemResponse()
                 res.Command = cmd
@@ -327,13 +327,13 @@ Public Class SolmeRelModemManager
 
                 ' Reports NotResponding without touching the port, and the signal makes doCheck
                 ' try to configure the modem.
-                timedOut = True
+                wakeCheck = True
             End If
         Finally
             Monitor.Exit(Port)
         End Try
 
-        If timedOut Then Signal()
+        If wakeCheck Then Signal()
 
         Return res
     End Function
@@ -351,7 +351,7 @@ Public Class SolmeRelModemManager
 
         ' The previous flag is saved and restored, so a call made from doCheck or another NoLock
         ' method leaves sendingCommand True.
-        Dim soldingSt = Me.sendingCommand
+        Dim previousSendingCommand = Me.sendingCommand
 
         Try
 
@@ -391,7 +391,7 @@ Public Class SolmeRelModemManager
             End While
 
         Finally
-            Me.sendingCommand = soldingSt
+            Me.sendingCommand = previousSendingCommand
         End Try
 
         Return ret
@@ -524,7 +524,7 @@ Public Class SolmeRelModemManager
 
                 Port.DiscardInBuffer()
                 Port.DiscardOutBuffer()
-                Dim l As String = Me.Port.ReadExisting()
+                Me.Port.ReadExisting()
 
                 res = Me.sendAtCmdNoLock("ATE0", True, 1000, 3000)
                 If res.HasError Then Return False
@@ -709,14 +709,11 @@ Public Class SolmeRelModemManager
         Dim EndMsgChar As Char = Chr(&H1A)
 
         ' The port encoding stays code page 850 for all later traffic, not only for this message.
-        Dim iso8891_1 As Encoding = Encoding.GetEncoding(850)
-
-        port.Encoding = iso8891_1
+        port.Encoding = Encoding.GetEncoding(850)
 
         ' Ends with CR instead of WriteLine; the modem answers with a "> " prompt before taking
         ' the text.
         Dim cmd As String = String.Format(BeginMsgExpression, tlf, vbCr)
-        Dim timedOut As Boolean = False
         Dim res As New BasicModemResponse()
 
         If Not Monitor.TryEnter(port, lockTimeout) Then puertoBloqueado()
@@ -796,10 +793,8 @@ Public Class SolmeRelModemManager
             Me.sendingCommand = False
         End Try
 
-        timedOut = port.BytesToRead > 0
-
         ''Miramos si quedan comandos para despertar
-        If timedOut Then Signal()
+        If port.BytesToRead > 0 Then Signal()
 
         Return res
 
@@ -817,7 +812,7 @@ Public Class SolmeRelModemManager
 
         res.FirstResponseTimeout = 5000
         res.CompleteResponseTimeout = 60000
-        res.Command = String.Format("AT+CMGL=""ALL""")
+        res.Command = "AT+CMGL=""ALL"""
 
         raiseLog(CommunicationLogTypes.ToModem, res.Command)
         port.WriteLine(res.Command)
@@ -852,7 +847,7 @@ Public Class SolmeRelModemManager
             If ln.StartsWith("+CMGL: ") Then
                 Dim sms As ModemSms = New ModemSms()
 
-                Dim l As String() = ln.Split(CChar(","))
+                Dim l As String() = ln.Split(","c)
                 If l.Length <> 8 Then
                     Throw New ApplicationException("Longitud campos incorrecta: " & ln)
                 End If
