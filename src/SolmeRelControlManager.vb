@@ -7,7 +7,7 @@ Public Class SolmeRelControlManager
     ''' </summary>
     Private Const SSCE_M_KEYDUPLICATE As Integer = 25016
     Public Sub New()
-        sms = New SolmeRelModemManager()
+        modemManager = New SolmeRelModemManager()
     End Sub
 
 
@@ -16,7 +16,7 @@ Public Class SolmeRelControlManager
     ''' </summary>
     Public ReadOnly Property SmsModemManager() As SolmeRelModemManager
         Get
-            Return sms
+            Return modemManager
         End Get
     End Property
 
@@ -197,7 +197,7 @@ Public Class SolmeRelControlManager
     End Function
 
 
-    Private WithEvents sms As New SolmeRelModemManager()
+    Private WithEvents modemManager As New SolmeRelModemManager()
     Private conStr As String = Nothing
     Private conBd As SqlCeConnection = Nothing
 
@@ -228,10 +228,10 @@ Public Class SolmeRelControlManager
             definitions = smsDefinitions
             ' The connection is created closed. It is opened and closed around each notification.
             conBd = New SqlCeConnection(conStr)
-            sms.BeginCheck(portName, baudRate)
+            modemManager.BeginCheck(portName, baudRate)
             Return True
         Catch ex As Exception
-            sms.EndCheck()
+            modemManager.EndCheck()
             ' Clearing conBd makes IsChecking report False after a failed start.
             If conBd IsNot Nothing Then conBd.Close() : conBd.Dispose() : conBd = Nothing
             RaiseEvent Debug(Me, True, "Error iniciando la comprobación: " & ex.Message)
@@ -243,7 +243,7 @@ Public Class SolmeRelControlManager
     ''' Finaliza la comprobación del puerto de comunicación
     ''' </summary>
     Public Sub EndCheck()
-        sms.EndCheck()
+        modemManager.EndCheck()
     End Sub
 
     ''' <summary>
@@ -253,7 +253,7 @@ Public Class SolmeRelControlManager
         Get
             ' Checking needs both a database connection and an active modem check.
             If conBd Is Nothing Then Return False
-            If sms.IsChecking = False Then Return False
+            If modemManager.IsChecking = False Then Return False
             Return True
         End Get
     End Property
@@ -270,7 +270,7 @@ Public Class SolmeRelControlManager
     ''' after the SMS is stored or found duplicate, so failed messages stay there and are retried.
     ''' All writes share one transaction.
     ''' </summary>
-    Private Sub Sms_SmsNotification(ByVal sender As SolmeRelModemManager, ByVal type As SolmeRelModemManager.SmsNotificationTypes, ByVal sms As SolmeRelModemManager.ModemSms, ByRef delete As Boolean) Handles sms.SmsNotification
+    Private Sub ModemManager_SmsNotification(ByVal sender As SolmeRelModemManager, ByVal type As SolmeRelModemManager.SmsNotificationTypes, ByVal sms As SolmeRelModemManager.ModemSms, ByRef delete As Boolean) Handles modemManager.SmsNotification
         Dim trans As SqlCeTransaction = Nothing
         conBd.Open()
         Try
@@ -289,17 +289,17 @@ Public Class SolmeRelControlManager
                     ' Si es una confirmación necesario que el  SMS esté declarado
                     ' en el programa ya que no se sabría como interpretar las fechas
                     ' ***************************************************************************
-                    Dim confirmationRegExp As New SmsConfirmationRegExp.SmsConfirmationData
-                    If IsConfirmationSms(register.Text, confirmationRegExp) Then
-                        Select Case confirmationRegExp.ConfirmationType
+                    Dim confirmationData As New SmsConfirmationRegExp.SmsConfirmationData
+                    If IsConfirmationSms(register.Text, confirmationData) Then
+                        Select Case confirmationData.ConfirmationType
                             Case SmsConfirmationRegExp.ConfirmationTypes.DeliveringConfirmation : register.RegisterType = RegisterSms.SmsRegisterTypes.DeliveringConfirmation
                             Case SmsConfirmationRegExp.ConfirmationTypes.DeliverdConfirmation : register.RegisterType = RegisterSms.SmsRegisterTypes.DeliveredConfirmation
                             Case Else
-                                Throw New ApplicationException("Tipo de confirmación no esperada: " & confirmationRegExp.ConfirmationType.ToString)
+                                Throw New ApplicationException("Tipo de confirmación no esperada: " & confirmationData.ConfirmationType.ToString)
                         End Select
                         ' The number comes from the confirmation text, not from its sender,
                         ' because it identifies the original recipient.
-                        destNumber = confirmationRegExp.Number
+                        destNumber = confirmationData.Number
                     Else
                         register.RegisterType = RegisterSms.SmsRegisterTypes.Received
                     End If
@@ -457,7 +457,7 @@ Public Class SolmeRelControlManager
         ' "612345678" with prefix "34" becomes "+34612345678". Numbers that start with "+" or with
         ' the prefix, or whose length is not 9 characters, are left unchanged.
         If tlf.StartsWith("+") = False AndAlso tlf.Length = 9 AndAlso tlf.StartsWith(CountryPrefixForSendedSms) = False Then tlf = "+" & CountryPrefixForSendedSms & tlf
-        Dim res As SolmeRelModemManager.BasicModemResponse = sms.SendSms(tlf, text, confirmationRequest, lockTimeout)
+        Dim res As SolmeRelModemManager.BasicModemResponse = modemManager.SendSms(tlf, text, confirmationRequest, lockTimeout)
 
         Return res.LastRespIsOk
     End Function
